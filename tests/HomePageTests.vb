@@ -53,7 +53,9 @@ Public Class HomePageTests
     <Theory, InlineData(Desktop), InlineData(Nothing)>
     Sub DesktopVisitShowsThePageAndRecordsAnImpression(agent As String)
         Dim before = Lines().Length
-        Dim page = Visit("", agent).Content.ReadAsStringAsync().Result
+        Dim response = Visit("", agent)
+        Dim page = response.Content.ReadAsStringAsync().Result
+        Assert.True(response.IsSuccessStatusCode)
         Assert.Matches("<title>\s*Garromex - Home Page\s*</title>", page)
         Assert.Contains("src=""ObsaliaReview256x163.jpg""", page)
         Assert.Equal(before + 1, Lines().Length)
