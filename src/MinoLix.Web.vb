@@ -1,6 +1,3 @@
-Imports System.Text.RegularExpressions
-Imports System.Web
-
 Namespace MinoLix.Web.UI
     Public Class BasePage
         Inherits System.Web.UI.Page

@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Net.Http
-Imports System.Text.RegularExpressions
-Imports Xunit
-
 ' Serves the site with the README's start command, and stops it with all its children at the end.
 Public Class Site
     Implements IDisposable
