@@ -53,7 +53,7 @@ Public Class GarromexHome
     '''</summary>
     Protected ReadOnly Property ApplicationInstance() As Global.System.Web.HttpApplication
         Get
-            Return CType(MyBase.Context.ApplicationInstance, Global.System.Web.HttpApplication)
+            Return MyBase.Context.ApplicationInstance
         End Get
     End Property
 
@@ -87,7 +87,7 @@ Public Class GarromexHome
                 End If
 
                 If pageLoadCount = 0 Then
-                    impressionPresenter.AddAdImpression(Convert.ToInt16(1), String.Empty, HttpContext.Current.Request.Url.AbsoluteUri, "ObsaliaReview256x163.jpg", 1, 0)
+                    impressionPresenter.AddAdImpression(1, String.Empty, HttpContext.Current.Request.Url.AbsoluteUri, "ObsaliaReview256x163.jpg", 1, 0)
                     pageLoadCount = 1
                     ' Only the AdImpression setter changes this flag, so unless AddAdImpression
                     ' sets it true through this page, the visitor goes to the error page.
@@ -113,7 +113,7 @@ Public Class GarromexHome
     ''' </summary>
     Protected Sub btnTrackAd_Click(sender As Object, e As ImageClickEventArgs)
 
-        impressionPresenter.AddAdImpression(Convert.ToInt16(1), String.Empty, HttpContext.Current.Request.Url.AbsoluteUri, "ObsaliaReview256x163.jpg", 0, 1)
+        impressionPresenter.AddAdImpression(1, String.Empty, HttpContext.Current.Request.Url.AbsoluteUri, "ObsaliaReview256x163.jpg", 0, 1)
         If _isBannerTracked Then
             HttpContext.Current.Response.Redirect("http://www.tirereviews.example/tirereviews", False)
         Else
